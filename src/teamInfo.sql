@@ -1,0 +1,1 @@
+CREATE TABLE teamInfo (tag TEXT, valor TEXT, type TEXT, team TEXT, primaryK TEXT, idplay INTEGER);
