@@ -79,8 +79,9 @@ Public Class ModBaskStTests
         Dim xml_Path As String = WriteXml(Game)
         ModBaskSt.Main(New String() {db, xml_Path})
         Assert.Equal(Game.Replace("ö", "o").Replace("ü", "u").Replace("Ö", "O"), File.ReadAllText(xml_Path))
-        Assert.Contains("name|Bohm|player|V|4|0", Rows())
-        Assert.Contains("officials|Jurgen Muller||||0", Rows())
+        Dim all As List(Of String) = Rows()
+        Assert.Contains("name|Bohm|player|V|4|0", all)
+        Assert.Contains("officials|Jurgen Muller||||0", all)
     End Sub
 
     <Fact>
