@@ -22,12 +22,14 @@ SQLRETURN SQL_API SQLDriverConnect(SQLHDBC dbc, SQLHWND hwnd, SQLCHAR *in, SQLSM
     memcpy(conn, in, len);
     conn[len] = '\0';
     /* Each key=value pair starts the string or follows a ';'. */
-    for (char *key = conn; key; key = strchr(key, ';') ? strchr(key, ';') + 1 : NULL) {
-        if (strncasecmp(key, "Dbq=", 4) == 0) {
-            memmove(key + 9, key + 4, strlen(key + 4) + 1);
-            memcpy(key, "Database=", 9);
-            break;
-        }
+    char *key = conn;
+    while (key && strncasecmp(key, "Dbq=", 4) != 0) {
+        key = strchr(key, ';');
+        if (key) key++;
+    }
+    if (key) {
+        memmove(key + 9, key + 4, strlen(key + 4) + 1);
+        memcpy(key, "Database=", 9);
     }
     return sqlite_connect(dbc, hwnd, (SQLCHAR *) conn, SQL_NTS, out, out_max, out_len, completion);
 }
