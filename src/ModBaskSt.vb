@@ -258,8 +258,8 @@ Module ModBaskSt
                 tmp_to = tmp_player.Current.GetAttribute("to", "")
                 recDat(tmp_to, "to", "teamInfo", "player", tmp_team_vh, tmp_playerUni)
             End While
-            ' This moves up one level after the navigator went down two, so the team iterator's
-            ' next MoveNext starts from that position.
+            ' The navigator went down two levels, so it moves up two, back to the team element.
+            tmp_team.Current.MoveToParent()
             tmp_team.Current.MoveToParent()
         End While
 
