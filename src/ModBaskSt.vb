@@ -298,8 +298,8 @@ Module ModBaskSt
         ' written.
         Dim oSR As New IO.StreamReader(CType(myfile, IO.Stream))
         Dim strFromFile As String = oSR.ReadToEnd
-        strFromFile = strFromFile.Replace("ä", "e")
-        strFromFile = strFromFile.Replace("Ä", "E")
+        strFromFile = strFromFile.Replace("ä", "a")
+        strFromFile = strFromFile.Replace("Ä", "A")
         strFromFile = strFromFile.Replace("ë", "e")
         strFromFile = strFromFile.Replace("Ë", "E")
         strFromFile = strFromFile.Replace("ï", "i")

@@ -88,7 +88,7 @@ Public Class ModBaskStTests
     Public Sub ChangeXML_MapsUmlautsAndTruncates()
         Dim xml_Path As String = WriteXml("<a n=""äÄëËïÏöÖüÜ ß""/>")
         ModBaskSt.ChangeXML(xml_Path)
-        Assert.Equal("<a n=""eEeEiIoOuU ß""/>", File.ReadAllText(xml_Path))
+        Assert.Equal("<a n=""aAeEiIoOuU ß""/>", File.ReadAllText(xml_Path))
     End Sub
 
     <Fact>
