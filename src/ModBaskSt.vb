@@ -146,8 +146,7 @@ Module ModBaskSt
             tmp_scoreLine = tmp_team.Current.GetAttribute("line", "")
             recDat(tmp_scoreLine, "scoreLine", "teamInfo", "linescore", tmp_team_vh)
             tmp_score = tmp_team.Current.GetAttribute("score", "")
-            ' Type is left empty here, unlike the other linescore row.
-            recDat(tmp_score, "score", "teamInfo", , tmp_team_vh)
+            recDat(tmp_score, "score", "teamInfo", "linescore", tmp_team_vh)
             tmp_team.Current.MoveToNext()
             'Totals section----
             tmp_team.Current.MoveToFirstChild()

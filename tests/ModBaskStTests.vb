@@ -97,7 +97,7 @@ Public Class ModBaskStTests
         Dim all As List(Of String) = Rows()
         For Each row As String In {"gameId|G1||||0", "visname|Köln||||0", "homename|Düren||||0", "fecha|12/16/2026||||0",
                                    "location|Halle||||0", "time|19:00||||0", "officials|Jürgen Müller||||0",
-                                   "teamVh|V||||0", "teamName|Köln|team|V||0", "scoreLine|20,22|linescore|V||0", "score|42||V||0",
+                                   "teamVh|V||||0", "teamName|Köln|team|V||0", "scoreLine|20,22|linescore|V||0", "score|42|linescore|V||0",
                                    "fgm|15|totals|V||0", "tp|42|totals|V||0", "vh|V|totals|V||0", "leads|1|totals|V||0",
                                    "uni|4|player|V||0", "code|a|player|V|4|0", "name|Böhm|player|V|4|0", "tp|12|player|V|4|0",
                                    "uni|7|player|V||0", "tp|30|player|V|7|0",
