@@ -292,10 +292,10 @@ Module ModBaskSt
         ' OpenOrCreate creates an empty file when none exists, and the XML load that follows then
         ' fails.
         Dim myfile As New System.IO.FileStream(filename, IO.FileMode.OpenOrCreate, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
-        Dim xWriter As New IO.StreamWriter(CType(myfile, IO.Stream))
+        Dim xWriter As New IO.StreamWriter(myfile)
         ' Reader and writer share one stream, so the whole file must be read before anything is
         ' written.
-        Dim oSR As New IO.StreamReader(CType(myfile, IO.Stream))
+        Dim oSR As New IO.StreamReader(myfile)
         Dim strFromFile As String = oSR.ReadToEnd
         strFromFile = strFromFile.Replace("ä", "a")
         strFromFile = strFromFile.Replace("Ä", "A")
@@ -313,7 +313,7 @@ Module ModBaskSt
         ' The text gets shorter after replacement, so truncating stops old bytes from remaining
         ' after it. The length is a character count, but UTF-8 never writes fewer bytes than
         ' characters, so the write always reaches or passes this length.
-        myfile.SetLength((strFromFile.Length))
+        myfile.SetLength(strFromFile.Length)
         xWriter.Write(strFromFile)
         xWriter.Flush()
         xWriter.Close()
