@@ -51,7 +51,6 @@ Module ModBaskSt
         com.ExecuteNonQuery()
         com.Dispose()
         Dim tmp_tag As String
-        Dim tmp_value As String
         Dim tmp_fecha As String
         Dim tmp_gameId As String
         Dim tmp_visname As String
