@@ -50,7 +50,7 @@ Module ModBaskSt
         com.Connection = conn
         com.ExecuteNonQuery()
         com.Dispose()
-        Dim tmp_tag As String
+        Dim tmp_officials As String
         Dim tmp_fecha As String
         Dim tmp_gameId As String
         Dim tmp_visname As String
@@ -124,8 +124,8 @@ Module ModBaskSt
         recDat(tmp_time, "time", "teamInfo")
 
         ' The officials element must exist, or this line throws.
-        tmp_tag = nav_xml.SelectSingleNode("/bbgame/venue/officials").GetAttribute("text", "")
-        recDat(tmp_tag, "officials", "teamInfo")
+        tmp_officials = nav_xml.SelectSingleNode("/bbgame/venue/officials").GetAttribute("text", "")
+        recDat(tmp_officials, "officials", "teamInfo")
 
         tmp_team = nav_xml.Select("/bbgame/team")
         While tmp_team.MoveNext
